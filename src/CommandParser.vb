@@ -119,7 +119,7 @@ Public Class CommandParser
                           OrElse lfieldParm.Ref.Equals(ltypeDI.DisplayItemLabelTextOrLabelText, StringComparison.OrdinalIgnoreCase) Then
 
                         'we found the item type in the parms, so set it up as a resolved parm and remove it from the list of parms to be processed later
-                        rCmd.ItemType = Cache.CITypes(Cache.CITypes.RawItemTypes.FindByNameOrId(lfieldParm.Value).ObjectID)
+                        rCmd.ItemType = Cache.CITypes(Cache.CITypes.RawItemTypes.FindByNameOrId(lfieldParm.Value)?.ObjectID)
 
                         If rCmd.ItemType Is Nothing Then
                             Throw New Exception(String.Format("Item Type '{0}' not found", lfieldParm.Value))
@@ -166,7 +166,7 @@ Public Class CommandParser
         lError = New ErrorInfo
         ' The group and user list is fetched once and shared by every field value and link
         ' resolver.
-        lErrLvl = ZalvaRen.Cimera.Controls.ItemController.GetGroupsAndUsersList(lGroupUserList, lError)
+        lErrLvl = Helper.GetGroupsAndUsersList(lGroupUserList, lError)
 
         For Each lparm As CommandParameter In rParms
             If TypeOf lparm Is FieldParm Then

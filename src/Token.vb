@@ -112,7 +112,7 @@ Public Class parserToken_ADDVERSION
     Inherits ParserToken
 
     Public Sub New(rzPos As TextPos)
-        MyBase.New(rzPos, "VERSION")
+        MyBase.New(rzPos, "ADDVERSION")
     End Sub
 
 End Class

@@ -29,6 +29,14 @@ Public Class ConsoleDriver
         Return Log.Substring(Math.Min(lBefore, Log.Length))
     End Function
 
+    Public Sub Succeeds(rLine As String)
+        Assert.Equal(rLine & vbLf & "Command completed successfully" & vbLf, Enter(rLine))
+    End Sub
+
+    Public Sub Fails(rLine As String, rMessage As String)
+        Assert.Equal(rLine & vbLf & rMessage & vbLf & "Command failed" & vbLf, Enter(rLine))
+    End Sub
+
     Public Sub Press(rKey As Keys)
         Raise("OnKeyDown", New KeyEventArgs(rKey))
     End Sub

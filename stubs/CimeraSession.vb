@@ -63,6 +63,7 @@ Namespace ZalvaRen.Cimera.Controls
             mLastId += 1
             rObject.ObjectID = "CI:" & mLastId
             mObjects.Add(rObject.ObjectID, rObject)
+            MirrorLinks(rObject)
             Return ge_ErrorCodes.None
         End Function
 
@@ -75,25 +76,62 @@ Namespace ZalvaRen.Cimera.Controls
             rVersion.ObjectID = "CIV:" & mLastId
             rVersion.ItemID = rItemId
             mObjects.Add(rVersion.ObjectID, rVersion)
+            MirrorLinks(rVersion)
             Return ge_ErrorCodes.None
         End Function
 
         Public Function UpdateObject(rObject As CIObject, rErr As ErrorInfo) As Integer
             If Not mObjects.ContainsKey(rObject.ObjectID) Then Return Fail(rErr, String.Format("Object '{0}' not found", rObject.ObjectID))
             mObjects(rObject.ObjectID) = rObject
+            MirrorLinks(rObject)
             Return ge_ErrorCodes.None
         End Function
 
         ''' <summary>
-        ''' Deletes the object, and with an item its versions.
+        ''' Deletes the object, and with an item its versions, and the links to them.
         ''' </summary>
         Public Function DeleteObject(rId As String, rErr As ErrorInfo) As Integer
             If Not mObjects.Remove(rId) Then Return Fail(rErr, String.Format("Object '{0}' not found", rId))
+            Unlink(rId)
             For Each lVersion As CIObject In mObjects.Values.Where(Function(o) o.ItemID.Equals(rId, StringComparison.OrdinalIgnoreCase)).ToList
                 mObjects.Remove(lVersion.ObjectID)
+                Unlink(lVersion.ObjectID)
             Next
             Return ge_ErrorCodes.None
         End Function
+
+        ''' <summary>
+        ''' A link is kept at both its ends: each object that rObject links to holds the link under the reversed
+        ''' key (VLK:X:F and VLK:X:R), pointing back with the same link fields, and no other links to it.
+        ''' </summary>
+        Private Sub MirrorLinks(rObject As CIObject)
+            Unlink(rObject.ObjectID)
+            For Each lSet As LinkSet In rObject.LinkSets
+                Dim lKey As String = lSet.ObjectID
+                Dim lReverseKey As New ValidLinkKey(lKey.Remove(lKey.Length - 1) & If(lKey.EndsWith("F"), "R", "F"))
+                For Each lLink As CILinkData In lSet.CILinks
+                    Dim lTarget As CIObject = Nothing
+                    If Not mObjects.TryGetValue(lLink.CILink.TargetObjectID, lTarget) OrElse lTarget Is rObject Then Continue For
+                    If Not lTarget.LinkSets.Exists(lReverseKey.ToString) Then lTarget.LinkSets.Add(New LinkSet(lReverseKey, ge_AccessLevel.FullAccess, False))
+                    Dim lMirror As New CILink("", ge_CILinkDetail.SourceAndTarget, lReverseKey, lTarget.ObjectID, rObject.ObjectID, "", "")
+                    For Each lField As FieldData In lLink.CILink.Fields : lMirror.Fields.Add(lField) : Next
+                    lTarget.LinkSets(lReverseKey.ToString).CILinks.Add(lMirror)
+                Next
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Removes the links to rId from every other object.
+        ''' </summary>
+        Private Sub Unlink(rId As String)
+            For Each lObject As CIObject In mObjects.Values.Where(Function(o) Not mObjects.Comparer.Equals(o.ObjectID, rId))
+                For Each lSet As LinkSet In lObject.LinkSets
+                    For Each lLink As CILinkData In lSet.CILinks
+                        If mObjects.Comparer.Equals(lLink.CILink.TargetObjectID, rId) Then lSet.CILinks.Delete(lLink.ObjectID)
+                    Next
+                Next
+            Next
+        End Sub
 
         Private Shared Function Fail(rErr As ErrorInfo, rText As String) As Integer
             rErr.Text = rText

@@ -95,7 +95,7 @@ Public Class ResolutionTests
             Assert.Equal({"web01", "vm01"}, ConsoleDriver.Targets(lApp, "VLK:RUNSON:F"))
             Assert.Equal({"443", "2024-03-01"}, lApp.LinkSets("VLK:RUNSON:F").CILinks.First.CILink.Fields.Select(Function(f) f.Value))
             Assert.Equal({"nginx-1.24"}, ConsoleDriver.Targets(lApp, "VLK:USES:F"))
-            Assert.Equal({"shop"}, ConsoleDriver.Targets(ConsoleDriver.Stored("vm01"), "VLK:RUNSON:R"))
+            Assert.Equal({"shop", "app"}, ConsoleDriver.Targets(ConsoleDriver.Stored("vm01"), "VLK:RUNSON:R"))
         End Using
     End Sub
 

@@ -383,24 +383,24 @@ Public Class CommandParser
             Dim lLinkAction As CommandLinkAction = CommandLinkAction.Unspecified
             If TypeOf rzTokens.GetCurrentToken Is ParserToken_Plus Then
                 If lvkparm.SyncLinks Then
-                    Throw New ParserException("Cannot specify link action when using SYNC option. Position " & rzTokens.GetEOFPos.ToString)
+                    Throw New ParserException("Cannot specify link action when using SYNC option. Position " & rzTokens.GetCurrentToken.Pos.ToString)
                 End If
                 lLinkAction = CommandLinkAction.Add
                 rzTokens.ConsumeToken()
             ElseIf TypeOf rzTokens.GetCurrentToken Is ParserToken_Tilde Then
                 If lvkparm.SyncLinks Then
-                    Throw New ParserException("Cannot specify link action when using SYNC option. Position " & rzTokens.GetEOFPos.ToString)
+                    Throw New ParserException("Cannot specify link action when using SYNC option. Position " & rzTokens.GetCurrentToken.Pos.ToString)
                 End If
                 lLinkAction = CommandLinkAction.AddIfExists
                 rzTokens.ConsumeToken()
             ElseIf TypeOf rzTokens.GetCurrentToken Is ParserToken_Minus Then
                 If lvkparm.SyncLinks Then
-                    Throw New ParserException("Cannot specify link action when using SYNC option. Position " & rzTokens.GetEOFPos.ToString)
+                    Throw New ParserException("Cannot specify link action when using SYNC option. Position " & rzTokens.GetCurrentToken.Pos.ToString)
                 End If
                 ' Removing a link only makes sense for an existing item, so ADD and ADDVERSION
                 ' reject "-".
                 If rCmd.CommandType = CommandType.Add OrElse rCmd.CommandType = CommandType.AddVersion Then
-                    Throw New ParserException("Cannot remove a link when adding item. Position " & rzTokens.GetEOFPos.ToString)
+                    Throw New ParserException("Cannot remove a link when adding item. Position " & rzTokens.GetCurrentToken.Pos.ToString)
                 End If
                 lLinkAction = CommandLinkAction.Remove
                 rzTokens.ConsumeToken()

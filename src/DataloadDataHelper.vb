@@ -107,7 +107,7 @@ Public Class DataloadRowValueField
             Case ZalvaRen.Cimera.Common.FieldDef.FieldType.LinkLifecycleTransition
                 ' Statuses are looked up only within the lifecycle of rzItemType, so the same name
                 ' can resolve differently per item type.
-                Dim mStatus As ZalvaRen.Cimera.Common.Status = rCache.LifeCycles(rzItemType.LifeCycleObjectId).GetAllStatuses(rCache).FindByNameOrId(mVal)
+                Dim mStatus As ZalvaRen.Cimera.Common.Status = If(rzItemType Is Nothing, Nothing, rCache.LifeCycles(rzItemType.LifeCycleObjectId).GetAllStatuses(rCache).FindByNameOrId(mVal))
                 If mStatus Is Nothing Then
                     Throw New DataloadInvalidDataException(String.Format("Invalid Status specified '{0}'", rValue))
                 Else

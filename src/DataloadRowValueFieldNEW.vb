@@ -71,7 +71,7 @@ Public Class DataloadRowValueFieldNEW
 
             Case FieldDef.FieldType.Status
                 ' Statuses come from the item type's life cycle, so this case needs rzItemType.
-                Dim lStatus As Status = rCache.LifeCycles(rzItemType.LifeCycleObjectId).GetAllStatuses(rCache).FindByNameOrId(lValue)
+                Dim lStatus As Status = If(rzItemType Is Nothing, Nothing, rCache.LifeCycles(rzItemType.LifeCycleObjectId).GetAllStatuses(rCache).FindByNameOrId(lValue))
 
                 If lStatus Is Nothing Then
                     Throw New DataloadInvalidDataException(String.Format("Invalid Status specified '{0}'", rValue))

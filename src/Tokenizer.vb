@@ -39,6 +39,7 @@ Public Class CQLTokenizer
         Do Until zToken Is Nothing
             If TypeOf zToken Is ParserToken_OpenParenthesis Then intParenthesesLevel += 1
             If TypeOf zToken Is ParserToken_CloseParenthesis Then intParenthesesLevel -= 1
+            If intParenthesesLevel < 0 Then Throw New TokenizerException(mzPos, "Mismatched parentheses")
 
             ' Comments are dropped here but were still scanned, so positions of later tokens stay
             ' correct.

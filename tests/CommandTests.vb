@@ -71,8 +71,8 @@ Public Class CommandTests
     <InlineData("UPDATE shop", "Invalid CQL syntax: No field or link data specified")>
     <InlineData("DELETE shop now", "Invalid CQL syntax: Unexpected text after item. Position Line 1,Character 13")>
     <InlineData("UPDATE shop Description=", "Invalid CQL syntax: Value for 'Description' expected. Position Line 1,Character 25")>
-    <InlineData("ADD app Type=Application Uses(-nginx-1.24)", "Invalid CQL syntax: Cannot remove a link when adding item. Position Line 1,Character 43")>
-    <InlineData("UPDATE shop 'Runs On'(SYNC +web01)", "Invalid CQL syntax: Cannot specify link action when using SYNC option. Position Line 1,Character 35")>
+    <InlineData("ADD app Type=Application Uses(-nginx-1.24)", "Invalid CQL syntax: Cannot remove a link when adding item. Position Line 1,Character 31")>
+    <InlineData("UPDATE shop 'Runs On'(SYNC +web01)", "Invalid CQL syntax: Cannot specify link action when using SYNC option. Position Line 1,Character 28")>
     <InlineData("ADD x Type=NoSuchType", "Item Type 'NoSuchType' not found")>
     Public Sub ABadCommandFailsWithItsMessage(rLine As String, rMessage As String)
         Using lConsole As New ConsoleDriver

@@ -227,9 +227,9 @@ Public Class CQLTokenizer
                     Dim zWord As New StringBuilder
                     ' Continues while the character is a letter, a digit or one of . : $ @ _ -.
                     ' The sentinel space ends a word at the end of input.
-                    Do While Not (Not Char.IsLetterOrDigit(mchrCQL(mintCurrentPos)) AndAlso Not Char.IsDigit(mchrCQL(mintCurrentPos)) _
-                    AndAlso mchrCQL(mintCurrentPos) <> "."c AndAlso mchrCQL(mintCurrentPos) <> ":"c AndAlso mchrCQL(mintCurrentPos) <> "$"c _
-                    AndAlso mchrCQL(mintCurrentPos) <> "@"c AndAlso mchrCQL(mintCurrentPos) <> "_"c) OrElse mchrCQL(mintCurrentPos) = "-"c
+                    Do While Char.IsLetterOrDigit(mchrCQL(mintCurrentPos)) _
+                    OrElse mchrCQL(mintCurrentPos) = "."c OrElse mchrCQL(mintCurrentPos) = ":"c OrElse mchrCQL(mintCurrentPos) = "$"c _
+                    OrElse mchrCQL(mintCurrentPos) = "@"c OrElse mchrCQL(mintCurrentPos) = "_"c OrElse mchrCQL(mintCurrentPos) = "-"c
                         zWord.Append(mchrCQL(mintCurrentPos))
                         mintCurrentPos += 1 : mzPos.Char += 1
                     Loop

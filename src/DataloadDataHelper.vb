@@ -190,8 +190,6 @@ Public Class DataloadRowValueField
             mftype = Helper.FindByNameOrId(rItemType.CIFields, rNameOrId)
         End If
 
-        Helper.FindByNameOrId(rItemType.CIFields, rNameOrId)
-
         ' A field name that is not found stops the row with the item type name in the message.
         If mftype Is Nothing Then
             Throw New DataloadInvalidDataException(String.Format("Field '{0}' does not exist on Item Type {1}", rNameOrId, rItemType.Name))

@@ -23,8 +23,6 @@ Public Class DataloadRowValueFieldNEW
             lFieldDef = rItemType.CIFields.FindByNameOrId(rNameOrId)
         End If
 
-
-        rItemType.CIFields.FindByNameOrId(rNameOrId)
         If lFieldDef Is Nothing Then
             Throw New DataloadInvalidDataException(String.Format("Field '{0}' does not exist on Item Type {1}", rNameOrId, rItemType.Name))
         End If

@@ -118,11 +118,11 @@ Public Class CommandLinkResolver
                 Throw New DataloadInvalidDataException("Invalid Item Type specified")
             End If
 
-            Dim xName2 As String = xName
+            Dim xHistoryVersionName As String = xName
             If xCIVersionName <> "" Then
-                xName2 = xCIVersionName
+                xHistoryVersionName = xCIVersionName
             End If
-            xQueryBlock = New QueryAND(New QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.Equals, mItemType.ObjectID), New QueryCondition("FLD:A$CINAME", QueryCondition.QueryOperator.Equals, xCIName), New QueryCondition("FLD:A$CIVERSIONNAME", QueryCondition.QueryOperator.Equals, xName2))
+            xQueryBlock = New QueryAND(New QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.Equals, mItemType.ObjectID), New QueryCondition("FLD:A$CINAME", QueryCondition.QueryOperator.Equals, xCIName), New QueryCondition("FLD:A$CIVERSIONNAME", QueryCondition.QueryOperator.Equals, xHistoryVersionName))
         Else
 
             Dim xValidTypes As ArrayList

@@ -147,13 +147,13 @@ Public Class DataloadRowValueField
                     If mUser Is Nothing Then
                         Throw New DataloadInvalidDataException(String.Format("Invalid User specified '{0}'", mBits(1)))
                     Else
-                        Dim mVal2 As String = String.Format("{0}/{1}", mGroup.ObjectID, mUser.ObjectID)
+                        Dim mGroupUser As String = String.Format("{0}/{1}", mGroup.ObjectID, mUser.ObjectID)
                         ' The built key must match an entry of rGroupsAndUsersList in the same
                         ' "groupId/userId" form.
-                        If rGroupsAndUsersList.Exists(mVal2) = False Then
+                        If rGroupsAndUsersList.Exists(mGroupUser) = False Then
                             Throw New DataloadInvalidDataException(String.Format("User '{0}' is not a member of group '{1}'", mBits(1), mBits(0)))
                         End If
-                        Return mVal2
+                        Return mGroupUser
                     End If
                 End If
             Case ZalvaRen.Cimera.Common.FieldDef.FieldType.Date_
@@ -182,29 +182,29 @@ Public Class DataloadRowValueField
         Return rValue
     End Function
     Public Sub New(rNameOrId As String, rRawValue As String, rCache As CacheBase, rGroupsAndUsersList As KeyList, rItemType As ItemType, rVersion As Boolean)
-        Dim mftype As FieldDef = Nothing
+        Dim mFieldDef As FieldDef = Nothing
         ' rVersion selects the version fields (CIVFields) instead of the item fields.
         If rVersion Then
-            mftype = Helper.FindByNameOrId(rItemType.CIVFields, rNameOrId)
+            mFieldDef = Helper.FindByNameOrId(rItemType.CIVFields, rNameOrId)
         Else
-            mftype = Helper.FindByNameOrId(rItemType.CIFields, rNameOrId)
+            mFieldDef = Helper.FindByNameOrId(rItemType.CIFields, rNameOrId)
         End If
 
         ' A field name that is not found stops the row with the item type name in the message.
-        If mftype Is Nothing Then
+        If mFieldDef Is Nothing Then
             Throw New DataloadInvalidDataException(String.Format("Field '{0}' does not exist on Item Type {1}", rNameOrId, rItemType.Name))
         End If
-        Id = mftype.ID
-        Value = GetFieldValue(mftype, rRawValue, rCache, rGroupsAndUsersList, rItemType)
+        Id = mFieldDef.ID
+        Value = GetFieldValue(mFieldDef, rRawValue, rCache, rGroupsAndUsersList, rItemType)
     End Sub
 
     Public Sub New(rNameOrId As String, rRawValue As String, rCache As CacheBase, rGroupsAndUsersList As KeyList, rLink As ZalvaRen.Cimera.Common.Link)
-        Dim mFType As FieldDef = Helper.FindByNameOrId(rLink.Fields, rNameOrId)
-        If mFType Is Nothing Then
+        Dim mFieldDef As FieldDef = Helper.FindByNameOrId(rLink.Fields, rNameOrId)
+        If mFieldDef Is Nothing Then
             Throw New DataloadInvalidDataException(String.Format("Field '{0}' does not exist on LinkItem Type {1}", rNameOrId, rLink.Name))
         End If
-        Id = mFType.ID
-        Value = GetFieldValue(mFType, rRawValue, rCache, rGroupsAndUsersList)
+        Id = mFieldDef.ID
+        Value = GetFieldValue(mFieldDef, rRawValue, rCache, rGroupsAndUsersList)
     End Sub
 End Class
 

@@ -155,9 +155,9 @@ Public Class Form_Console
             Exit Sub
         End If
 
-        Dim rLines() As String = IO.File.ReadAllLines(rFilePath)
+        Dim lLines() As String = IO.File.ReadAllLines(rFilePath)
 
-        For Each lCmd As String In rLines
+        For Each lCmd As String In lLines
             If lCmd.Trim = "" Then Continue For
 
             Dim lCode As Integer = ProcessCmd(lCmd)

@@ -163,7 +163,6 @@ Public Class CommandParser
         End If
 
         Dim lGroupUserList As KeyList = Nothing
-        lError = New ErrorInfo
         ' The group and user list is fetched once and shared by every field value and link
         ' resolver.
         lErrLvl = Helper.GetGroupsAndUsersList(lGroupUserList, lError)
@@ -239,7 +238,6 @@ Public Class CommandParser
             End If
 
             Dim lstrName As String = ""
-            lstrVersion = ""
             ' For "[Server]\web01-2" the type is "Server", the name is "web01" and the version is
             ' "2". For "a-b-c" the name is "a" and the version is "b-c".
             If lstrItem.Contains("-") Then
@@ -329,8 +327,7 @@ Public Class CommandParser
     End Function
 
     Private Shared Function ProcessFieldOrLink(ByVal rCmd As Command, ByVal rzTokens As ParserTokenStream) As CommandParameter
-        Dim lrefstk As parserToken_String = TryCast(rzTokens.GetCurrentToken, ParserToken_String)
-        If lrefstk Is Nothing Then
+        If TypeOf rzTokens.GetCurrentToken IsNot ParserToken_String Then
             Throw New ParserException("Expected Field or Link reference. Position " & rzTokens.GetCurrentToken.Pos.ToString)
         End If
         Dim lstrRef As String = rzTokens.ConsumeToken.Value

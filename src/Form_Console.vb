@@ -21,8 +21,6 @@ Public Class Form_Console
     ''' shown.
     ''' </summary>
     Private Function ProcessCmd(rCmdText As String) As Integer
-        Dim lReturn As Integer
-
         Try
             ' "cls" and "run" are handled here and never reach the parser or the log.
             If rCmdText.Equals("cls", StringComparison.OrdinalIgnoreCase) Then
@@ -63,11 +61,9 @@ Public Class Form_Console
             WriteToLog(ex.Message)
             WriteToLog("Command failed")
 
-            lReturn = 20
+            Return 20
 
         End Try
-
-        Return lReturn
     End Function
 
     ''' <summary>

@@ -45,13 +45,13 @@ Public Class Form_Console
 
             Dim lCode As Integer = CommandExecutor.Execute(lCmd, lError)
 
-            If lCode > 0 Then
+            If lCode > ge_ErrorCodes.None Then
                 WriteToLog(lError.ToString)
             End If
 
-            If lCode < 4 Then
+            If lCode < ge_ErrorCodes.Warning Then
                 WriteToLog("Command completed successfully")
-            ElseIf lCode < 8 Then
+            ElseIf lCode < ge_ErrorCodes.Error Then
                 WriteToLog("Command completed with warnings")
             End If
 
@@ -159,7 +159,7 @@ Public Class Form_Console
             Dim lCode As Integer = ProcessCmd(lCmd)
 
             ' Only codes above 4 can stop the file, so code 4, a warning, never aborts it.
-            If lCode > 4 Then
+            If lCode > ge_ErrorCodes.Warning Then
                 If mnuFile_StopAfterError.Checked Then
                     WriteToLog("File processing aborted")
                     Exit Sub
